@@ -1,0 +1,44 @@
+Option Infer On
+Imports System.IO
+Public Class InstalledPlugin
+    Implements IPlugin
+
+    Private _array As String() = New String(3) {}
+
+    Public Function DoSomething(Optional arg As String = "-1") As Object
+        Dim location As String = Application.StartupPath
+        ' Trailing separators are removed so a returned startup folder never ends with one.
+        location = location.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
+
+        If _isCitrix OrElse _isRDP Then
+            ' Shrinking to two slots drops the data-folder entries, so only the startup folder and
+            ' the x86 program folder are searched.
+            ReDim Preserve _array(1)
+            _array(0) = location
+            _array(1) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), arg)
+        Else
+            ReDim Preserve _array(3)
+            _array(0) = location
+            _array(1) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), arg)
+            _array(2) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), arg)
+            _array(3) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), arg)
+        End If
+        Return (IsInstalled())
+    End Function
+
+    Public ReadOnly Property Name As String Implements IPlugin.Name
+        Get
+            Return "Installed Plugin"
+        End Get
+    End Property
+
+    Private Function IsInstalled() As String
+        ' Array order is priority: the startup folder is checked first, and the first folder
+        ' holding MXNARRATE.EXE is returned.
+        For Each str As String In _array
+            If File.Exists(PathCombine(str, "MXNARRATE.EXE")) Then Return str
+        Next
+        Return String.Empty
+    End Function
+
+End Class
