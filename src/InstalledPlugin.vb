@@ -4,6 +4,8 @@ Public Class InstalledPlugin
     Implements IPlugin
 
     Private _array As String() = New String(3) {}
+    Private _isCitrix As Boolean = IsCitrix()
+    Private _isRDP As Boolean = InStr(Environ("SessionName"), "RDP") > 0
 
     Public Function DoSomething(Optional arg As String = "-1") As Object
         Dim location As String = Application.StartupPath
@@ -39,6 +41,10 @@ Public Class InstalledPlugin
             If File.Exists(PathCombine(str, "MXNARRATE.EXE")) Then Return str
         Next
         Return String.Empty
+    End Function
+
+    Private Function PathCombine(path1 As String, path2 As String) As String
+        Return Path.Combine(path1, path2)
     End Function
 
 End Class

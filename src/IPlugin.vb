@@ -1,0 +1,3 @@
+Public Interface IPlugin
+    ReadOnly Property Name As String
+End Interface
