@@ -43,20 +43,22 @@ Module CitrixCheck
     Private Declare Function WFQuerySessionInformationA Lib "wfapi.dll" (hServer As Integer,
                                                                          SessionId As Integer,
                                                                          WFInfoClass As WF_INFO_CLASS,
-                                                                         ByRef ppBuffer As Integer,
+                                                                         ByRef ppBuffer As IntPtr,
                                                                          ByRef pBytesReturned As Integer) As Boolean
+    Private Declare Sub WFFreeMemory Lib "wfapi.dll" (pMemory As IntPtr)
 
     ''' <summary>
     ''' Returns True only when WFAPI answers a query for the current session. Any exception, such as
     ''' wfapi.dll failing to load, gives False. Only the call's success is used here, not the
-    ''' returned value.
+    ''' returned value, whose buffer is freed.
     ''' </summary>
     Public Function IsCitrix() As Boolean
         Try
-            Dim l As Integer
+            Dim l As IntPtr
             Dim n As Integer
 
             If WFQuerySessionInformationA(WF_CURRENT_SERVER, WF_CURRENT_SESSION, WF_INFO_CLASS.WFSessionId, l, n) Then
+                WFFreeMemory(l)
                 Return True
             Else
                 Return False
@@ -67,7 +69,7 @@ Module CitrixCheck
     End Function
 
     Public Function CanUpdateCitrixInstall() As Boolean
-        Dim l As Integer
+        Dim l As IntPtr
         Dim n As Integer
         n = 0
 
@@ -79,6 +81,7 @@ Module CitrixCheck
             ' The session name is only consulted once WFAPI has answered. Without that, the result
             ' is False.
             If WFQuerySessionInformationA(WF_CURRENT_SERVER, WF_CURRENT_SESSION, WF_INFO_CLASS.WFSessionId, l, n) Then
+                WFFreeMemory(l)
                 ' ICA is tested first, so a name containing both ICA and RDP is refused. Contains
                 ' is case-sensitive.
                 If SessionName.Contains("ICA") Then Return False
