@@ -54,11 +54,11 @@ Module CitrixCheck
     ''' </summary>
     Public Function IsCitrix() As Boolean
         Try
-            Dim l As IntPtr
-            Dim n As Integer
+            Dim buffer As IntPtr
+            Dim bytesReturned As Integer
 
-            If WFQuerySessionInformationA(WF_CURRENT_SERVER, WF_CURRENT_SESSION, WF_INFO_CLASS.WFSessionId, l, n) Then
-                WFFreeMemory(l)
+            If WFQuerySessionInformationA(WF_CURRENT_SERVER, WF_CURRENT_SESSION, WF_INFO_CLASS.WFSessionId, buffer, bytesReturned) Then
+                WFFreeMemory(buffer)
                 Return True
             Else
                 Return False
@@ -69,9 +69,9 @@ Module CitrixCheck
     End Function
 
     Public Function CanUpdateCitrixInstall() As Boolean
-        Dim l As IntPtr
-        Dim n As Integer
-        n = 0
+        Dim buffer As IntPtr
+        Dim bytesReturned As Integer
+        bytesReturned = 0
 
         ' Environ returns an empty string when SessionName is not set. No test below matches that,
         ' so such a session ends up refused.
@@ -80,8 +80,8 @@ Module CitrixCheck
         Try
             ' The session name is only consulted once WFAPI has answered. Without that, the result
             ' is False.
-            If WFQuerySessionInformationA(WF_CURRENT_SERVER, WF_CURRENT_SESSION, WF_INFO_CLASS.WFSessionId, l, n) Then
-                WFFreeMemory(l)
+            If WFQuerySessionInformationA(WF_CURRENT_SERVER, WF_CURRENT_SESSION, WF_INFO_CLASS.WFSessionId, buffer, bytesReturned) Then
+                WFFreeMemory(buffer)
                 ' ICA is tested first, so a name containing both ICA and RDP is refused. Contains
                 ' is case-sensitive.
                 If SessionName.Contains("ICA") Then Return False
