@@ -3,7 +3,7 @@ Imports System.IO
 Public Class InstalledPlugin
     Implements IPlugin
 
-    Private _array As String() = New String(3) {}
+    Private _folders As String() = New String(3) {}
     Private _isCitrix As Boolean = IsCitrix()
     Private _isRDP As Boolean = InStr(Environ("SessionName"), "RDP") > 0
 
@@ -15,15 +15,15 @@ Public Class InstalledPlugin
         If _isCitrix OrElse _isRDP Then
             ' Shrinking to two slots drops the data-folder entries, so only the startup folder and
             ' the x86 program folder are searched.
-            ReDim Preserve _array(1)
-            _array(0) = location
-            _array(1) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), arg)
+            ReDim Preserve _folders(1)
+            _folders(0) = location
+            _folders(1) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), arg)
         Else
-            ReDim Preserve _array(3)
-            _array(0) = location
-            _array(1) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), arg)
-            _array(2) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), arg)
-            _array(3) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), arg)
+            ReDim Preserve _folders(3)
+            _folders(0) = location
+            _folders(1) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), arg)
+            _folders(2) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), arg)
+            _folders(3) = PathCombine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), arg)
         End If
         Return (IsInstalled())
     End Function
@@ -37,8 +37,8 @@ Public Class InstalledPlugin
     Private Function IsInstalled() As String
         ' Array order is priority: the startup folder is checked first, and the first folder
         ' holding MXNARRATE.EXE is returned.
-        For Each str As String In _array
-            If File.Exists(PathCombine(str, "MXNARRATE.EXE")) Then Return str
+        For Each folder As String In _folders
+            If File.Exists(PathCombine(folder, "MXNARRATE.EXE")) Then Return folder
         Next
         Return String.Empty
     End Function
